@@ -77,12 +77,9 @@ Public Class ServiceTests
     <Fact>
     Public Sub StopEndsTheTicks()
         Dim jobFile = Guid.NewGuid().ToString()
-        Dim service = StartService(Here, "0.01", jobFile)
-        Entries("SimpleExport Service", "Job started " + jobFile, 1)
-        service.Stop()
-        Dim count = Entries("SimpleExport Service", "Job started " + jobFile).Count
+        StartService(Here, "0.01", jobFile).Stop()
         Threading.Thread.Sleep(2000)
-        Assert.Equal(count, Entries("SimpleExport Service", "Job started " + jobFile).Count)
+        Assert.Empty(Entries("SimpleExport Service", "Job started " + jobFile))
     End Sub
 
 End Class
