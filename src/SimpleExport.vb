@@ -18,6 +18,8 @@ Public Class SimpleExport
     Friend PathJobFile As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\SimpleExportService", "JobFile", "").ToString
 
     Friend myLog As SysLog
+    ' Set by OnStop so that a tick still inside RunJob does not turn the timer back on.
+    Private Stopped As Boolean
 
     Public Sub New()
         InitializeComponent()
@@ -54,8 +56,12 @@ Public Class SimpleExport
         MyTimer.Enabled = False
         MyTimer.Stop()
         RunJob()
-        MyTimer.Enabled = True
-        MyTimer.Start()
+        SyncLock MyTimer
+            If Not Stopped Then
+                MyTimer.Enabled = True
+                MyTimer.Start()
+            End If
+        End SyncLock
 
     End Sub
 
@@ -63,7 +69,7 @@ Public Class SimpleExport
         Try
             ' Does not wait for the export to exit, so a long export can still be running at the
             ' next tick.
-            System.Diagnostics.Process.Start(PathInstall & "\SimpleExport.exe", "service")
+            System.Diagnostics.Process.Start(PathInstall & "\SimpleExport.exe", "service")?.Dispose()
             myLog = New SysLog("Job started " + PathJobFile, EventLogEntryType.Information)
         Catch ex As Exception
             ' Launch failures are logged and swallowed so the timer keeps going.
@@ -73,14 +79,15 @@ Public Class SimpleExport
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        If TimeOut <> "" AndAlso IsNumeric(TimeOut) Then
+        If TimeOut <> "" AndAlso IsNumeric(TimeOut) AndAlso CDbl(TimeOut) > 0 AndAlso CDbl(TimeOut) * 60000 <= Integer.MaxValue Then
             ' Converts minutes to milliseconds, e.g. "2" gives 120000. An empty or non-numeric
-            ' value falls back to 300000, which is five minutes.
+            ' value, or one the timer can't take, falls back to 300000, which is five minutes.
             MyTimer.Interval = CDbl(TimeOut) * 60000
         Else
             MyTimer.Interval = 60000 * 5
         End If
         MyTimer.AutoReset = True
+        Stopped = False
         MyTimer.Enabled = True
         MyTimer.Start()
         ' The interval is logged in minutes, e.g. 300000 shows as 5.
@@ -89,8 +96,11 @@ Public Class SimpleExport
 
     Protected Overrides Sub OnStop()
 
-        MyTimer.Enabled = False
-        MyTimer.Stop()
+        SyncLock MyTimer
+            Stopped = True
+            MyTimer.Enabled = False
+            MyTimer.Stop()
+        End SyncLock
     End Sub
 
 End Class
