@@ -34,14 +34,14 @@
     'using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.SimpleExportService = New System.ServiceProcess.ServiceProcessInstaller()
+        Me.SimpleExportServiceProcessInstaller = New System.ServiceProcess.ServiceProcessInstaller()
         Me.SimpleExportServiceInstaller = New System.ServiceProcess.ServiceInstaller()
         '
-        'SimpleExportService
+        'SimpleExportServiceProcessInstaller
         '
-        Me.SimpleExportService.Account = System.ServiceProcess.ServiceAccount.LocalSystem
-        Me.SimpleExportService.Password = Nothing
-        Me.SimpleExportService.Username = Nothing
+        Me.SimpleExportServiceProcessInstaller.Account = System.ServiceProcess.ServiceAccount.LocalSystem
+        Me.SimpleExportServiceProcessInstaller.Password = Nothing
+        Me.SimpleExportServiceProcessInstaller.Username = Nothing
         '
         'SimpleExportServiceInstaller
         '
@@ -51,13 +51,13 @@
         '
         'ProjectInstaller
         '
-        Me.Installers.AddRange(New System.Configuration.Install.Installer() {Me.SimpleExportService, Me.SimpleExportServiceInstaller})
+        Me.Installers.AddRange(New System.Configuration.Install.Installer() {Me.SimpleExportServiceProcessInstaller, Me.SimpleExportServiceInstaller})
 
     End Sub
     ''' <summary>
     ''' Runs as LocalSystem, a built-in account, so no user name or password is set.
     ''' </summary>
-    Friend WithEvents SimpleExportService As System.ServiceProcess.ServiceProcessInstaller
+    Friend WithEvents SimpleExportServiceProcessInstaller As System.ServiceProcess.ServiceProcessInstaller
     Friend WithEvents SimpleExportServiceInstaller As System.ServiceProcess.ServiceInstaller
 
 End Class
