@@ -58,14 +58,12 @@ Public Class SysLog
        Me.disposedValue = True
    End Sub
 
-#Region " IDisposable Support "
    ' Do not change or add Overridable to these methods.
    ' Put cleanup code in Dispose(ByVal disposing As Boolean) above.
    Public Overloads Sub Dispose() Implements IDisposable.Dispose
        Dispose(True)
        GC.SuppressFinalize(Me)
    End Sub
-#End Region
 
 #End Region
 
